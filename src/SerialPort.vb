@@ -94,7 +94,7 @@ Public Class SerialPort
 #End Region
 
 #Region "Private Classes"
-	Private Class OVERLAPPED
+	<StructLayout(LayoutKind.Sequential)> Private Class OVERLAPPED
 		Public Internal As Integer
 		Public InternalHigh As Integer
 		Public Offset As Integer
@@ -193,7 +193,7 @@ Public Class SerialPort
 
 	Private Declare Function CloseHandle Lib "Coredll" Alias "CloseHandle" (ByVal hObject As Integer) As Integer
 
-	Private Declare Function CreateFile Lib "Coredll" Alias "CreateFile" (ByVal FileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByVal SecurityAttributes As Integer, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As Integer) As Integer
+	Private Declare Function CreateFile Lib "Coredll" Alias "CreateFile" (<MarshalAs(UnmanagedType.LPWStr)> ByVal FileName As String, ByVal dwDesiredAccess As Integer, ByVal dwShareMode As Integer, ByVal SecurityAttributes As Integer, ByVal dwCreationDisposition As Integer, ByVal dwFlagsAndAttributes As Integer, ByVal hTemplateFile As Integer) As Integer
 
 	Private Declare Function ReadFile Lib "Coredll" (ByVal hFile As Integer, ByVal Buffer() As Byte, ByVal nNumberOfBytesToRead As Integer, ByRef NumberOfBytesRead As Integer, ByRef Overlapped As SerialPort.OVERLAPPED) As Integer
 
@@ -823,6 +823,7 @@ Public Class SerialPort
 			Return m_RTSEnable
 		End Get
 		Set(ByVal Value As Boolean)
+			m_RTSEnable = Value
 			If m_Handle <> INVALID_HANDLE_VALUE Then
 				If Value = True Then
 					EscapeCommFunction(m_Handle, ControlLines.SetRTS)
@@ -838,6 +839,7 @@ Public Class SerialPort
 			Return m_DTREnable
 		End Get
 		Set(ByVal Value As Boolean)
+			m_DTREnable = Value
 			If m_Handle <> INVALID_HANDLE_VALUE Then
 				If Value = True Then
 					EscapeCommFunction(m_Handle, ControlLines.SetDTR)
