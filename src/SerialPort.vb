@@ -24,6 +24,7 @@ Public Class SerialPort
 	Private m_EnableHardwareFlowcontrol As Boolean
 	Private m_EnableSoftwareFlowcontrol As Boolean
 	Private ReadThread As Thread
+	Private m_RxBufferLock As New Object
 
 #End Region
 
@@ -264,7 +265,7 @@ Public Class SerialPort
 			If (m_Port < 0) Then Throw New Exception("Invalid port number")
 
 			'close the port if it is open
-			If IsOpen Then Me.Close()
+			If IsOpen Then PortOpen = False
 
 			' Opening here checks that the port exists and is free. It throws if not.
 			m_Handle = CreateFile("COM" & m_Port.ToString + ":", GENERIC_READ Or GENERIC_WRITE, 0, 0, OPEN_EXISTING, 0, 0)
@@ -273,8 +274,8 @@ Public Class SerialPort
 			Throw New Exception("Port already is in use or is not available.")
 
 			' A port that was closed before the change is closed again, so this setter only
-			' tests availability.
-			If IsOpen = False Then m_Handle = Me.Close()
+			' tests availability. An open one is opened again on the new port with its settings.
+			If IsOpen = False Then m_Handle = Me.Close() Else PortOpen = True
 		End Set
 	End Property
 
@@ -423,12 +424,11 @@ Public Class SerialPort
 		Dim buffer() As Byte
 
 		If m_RxBuffer IsNot Nothing Then
+			Monitor.Enter(m_RxBufferLock)
 			ReDim buffer(m_RxBuffer.Length - 1)
-
-			Monitor.Enter(ReadThread)
 			m_RxBuffer.CopyTo(buffer, 0)
 			m_RxBuffer = Nothing
-			Monitor.Exit(ReadThread)
+			Monitor.Exit(m_RxBufferLock)
 
 			Return buffer
 		End If
@@ -445,13 +445,13 @@ Public Class SerialPort
 
 		If (m_RxBuffer IsNot Nothing) AndAlso (m_RxBuffer.Length > 0) Then
 
-			Monitor.Enter(ReadThread)
+			Monitor.Enter(m_RxBufferLock)
 
 			ReDim bytes(m_RxBuffer.Length - 1)
 			m_RxBuffer.CopyTo(bytes, 0)
 			m_RxBuffer = Nothing
 
-			Monitor.Exit(ReadThread)
+			Monitor.Exit(m_RxBufferLock)
 
 			' ASCII decoding turns bytes above 127 into question marks. Use InputArray for
 			' binary data.
@@ -539,9 +539,9 @@ Public Class SerialPort
 		Get
 			' Reports 0 while the port is closed or nothing is buffered.
 			If PortOpen And Not IsNothing(m_RxBuffer) Then
-				Monitor.Enter(ReadThread)
+				Monitor.Enter(m_RxBufferLock)
 				Dim count As Integer = m_RxBuffer.Length
-				Monitor.Exit(ReadThread)
+				Monitor.Exit(m_RxBufferLock)
 				Return count
 			Else
 				Return 0
@@ -557,7 +557,7 @@ Public Class SerialPort
 		' A port number of 0 or less opens nothing and returns False.
 		If m_Port > 0 Then
 			'close the port
-			If m_Handle > 0 Then Me.Close()
+			If m_Handle > 0 Then PortOpen = False
 
 			'open the comm port
 			m_Handle = CreateFile("COM" & m_Port.ToString + ":", GENERIC_READ Or GENERIC_WRITE, 0, 0, OPEN_EXISTING, 0, 0)
@@ -565,6 +565,7 @@ Public Class SerialPort
 			If m_Handle <> INVALID_HANDLE_VALUE Then 'Success
 				' Create the thread to read characters at the port
 				ReadThread = New Thread(New ThreadStart(AddressOf Me.ReadThreadProc))
+				ReadThread.IsBackground = True
 				' The read thread starts before the port is configured. Its first read may run
 				' under the driver's previous settings.
 				ReadThread.Start()
@@ -610,7 +611,7 @@ Public Class SerialPort
 				Dim lenNew As Integer
 
 				' Data was read - check to see if the port is using flow control
-				Monitor.Enter(ReadThread)
+				Monitor.Enter(m_RxBufferLock)
 
 				lenNow = 0
 				If Not IsNothing(m_RxBuffer) Then lenNow = m_RxBuffer.Length
@@ -673,7 +674,7 @@ Public Class SerialPort
 					Array.Copy(Buffer, 0, m_RxBuffer, lenNow, dwRead)
 				End If
 
-				Monitor.Exit(ReadThread)
+				Monitor.Exit(m_RxBufferLock)
 
 				' Raised after the lock is released and on the read thread, not the caller's
 				' thread. A handler may call InputString or InputArray.
@@ -794,7 +795,8 @@ Public Class SerialPort
 		Else
 			' Enable RTS/CTS flow control
 			DCB.Bits = DCB.Bits Or FOUTXCTSFLOW
-			DCB.Bits = DCB.Bits Or FRTSCONTROL
+			' Handshake mode (2) in the FRTSCONTROL bits; both bits would select toggle mode.
+			DCB.Bits = (DCB.Bits And &HCFFF) Or &H2000
 		End If
 
 		If Not m_EnableSoftwareFlowcontrol Then
@@ -900,7 +902,7 @@ Public Class SerialPort
 			ClearCommError(m_Handle, dwErrors, commStat)
 
 			errCode = CloseHandle(m_Handle)
-			If errCode < 0 Then Throw New Exception("Unable to close serial port.")
+			If errCode = 0 Then Throw New Exception("Unable to close serial port.")
 		End If
 		Return INVALID_HANDLE_VALUE
 

@@ -203,7 +203,8 @@ int GetCommModemStatus(int handle, int *status) {
 	Port *p = find(handle);
 	if (p) {
 		Port *q = peer(p);
-		*status = (q->rts ? MS_CTS_ON : 0) | (q->dtr ? MS_DSR_ON | MS_RLSD_ON | MS_RING_ON : 0);
+		/* In toggle mode (both fRtsControl bits) RTS is high only while sending, which takes no time here. */
+		*status = (q->rts && (q->dcb.Bits & 0x3000) != 0x3000 ? MS_CTS_ON : 0) | (q->dtr ? MS_DSR_ON | MS_RLSD_ON | MS_RING_ON : 0);
 	}
 	pthread_mutex_unlock(&lock);
 	return p != NULL;

@@ -62,6 +62,12 @@ Public Class SerialPortTests
 			Assert.Throws(Of Exception)(Sub() port.CommPort = 6)
 			Assert.Throws(Of Exception)(Sub() port.CommPort = 9)
 			Assert.Throws(Of Exception)(Sub() port.CommPort = -1)
+
+			' An open port moves to the new port with its settings and control lines.
+			holder.CommPort = 5
+			port.CommPort = 6
+			port.PortOpen = True
+			Assert.True(port.CTS And port.DSR)
 		End Using
 	End Sub
 
@@ -106,6 +112,12 @@ Public Class SerialPortTests
 			com1.Output(data)
 			Assert.True(WaitFor(Function() Volatile.Read(raised) > 0))
 			Assert.Equal(data, com2.InputArray())
+
+			' What was buffered can still be read once the port is closed.
+			com1.Output("kept")
+			Assert.True(WaitFor(Function() com2.InBufferCount = 4))
+			com2.PortOpen = False
+			Assert.Equal("kept", com2.InputString())
 		End Using
 	End Sub
 
