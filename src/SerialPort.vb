@@ -87,7 +87,7 @@ Public Class SerialPort
 
 #End Region
 
-#Region "Private API Function definitions"
+#Region "Flow Control Characters"
 
 	Private XOFF() As Byte = New Byte() {19}
 	Private XON() As Byte = New Byte() {17}
@@ -200,7 +200,7 @@ Public Class SerialPort
 
 	Private Declare Function WriteFile Lib "Coredll" (ByVal hFile As Integer, ByVal Buffer() As Byte, ByVal nNumberOfBytesToWrite As Integer, ByRef NumberOfBytesWritten As Integer, ByRef Overlapped As SerialPort.OVERLAPPED) As Integer
 
-	Private Declare Function GetCommModemStatus Lib "Coredll" Alias "GetCommModemStatus" (ByVal hFile As Integer, ByRef ifunc As Integer) As Integer
+	Private Declare Function GetCommModemStatus Lib "Coredll" Alias "GetCommModemStatus" (ByVal hFile As Integer, ByRef lpModemStat As Integer) As Integer
 
 	Private Declare Function ClearCommError Lib "Coredll" Alias "ClearCommError" (ByVal hFile As Integer, ByRef lpErrors As Integer, ByRef lpStat As COMSTAT) As Integer
 #End Region
@@ -439,7 +439,7 @@ Public Class SerialPort
 	''' InputArray.
 	''' </summary>
 	Public Function InputString() As String
-		Dim s As New System.Text.ASCIIEncoding
+		Dim ascii As New System.Text.ASCIIEncoding
 		Dim bytes() As Byte
 		Dim str As String
 
@@ -455,7 +455,7 @@ Public Class SerialPort
 
 			' ASCII decoding turns bytes above 127 into question marks. Use InputArray for
 			' binary data.
-			str = s.GetString(bytes, 0, bytes.Length)
+			str = ascii.GetString(bytes, 0, bytes.Length)
 
 			Return str
 		End If
@@ -509,12 +509,12 @@ Public Class SerialPort
 	End Sub
 
 	Public Sub Output(ByVal Value As String)
-		Dim s As New System.Text.ASCIIEncoding
+		Dim ascii As New System.Text.ASCIIEncoding
 
 		' Output is silently dropped while the port is closed.
 		If m_Handle = INVALID_HANDLE_VALUE Then Exit Sub
 		Dim WriteBuffer(Value.Length - 1) As Byte
-		WriteBuffer = s.GetBytes(Value)
+		WriteBuffer = ascii.GetBytes(Value)
 		Output(WriteBuffer)
 	End Sub
 
@@ -587,11 +587,11 @@ Public Class SerialPort
 	Private Sub ReadThreadProc()
 		Dim Buffer() As Byte
 		Dim dwRead As Integer
-		Dim CTSWasDroped As Boolean
+		Dim RTSWasDropped As Boolean
 		Dim result As Integer = -1
 		dwRead = 0
 		ReDim Buffer(m_RXBufferSize - 1)
-		Dim XonWasSent As Boolean
+		Dim XoffWasSent As Boolean
 		' The loop ends only when m_Handle becomes INVALID_HANDLE_VALUE, which is what closing
 		' through PortOpen or Dispose stores.
 		While (m_Handle <> INVALID_HANDLE_VALUE)
@@ -623,12 +623,12 @@ Public Class SerialPort
 					' again only below 256.
 					If lenNew > 0.75 * m_RXBufferSize Then
 						EscapeCommFunction(m_Handle, ControlLines.ClearRTS)
-						CTSWasDroped = True
-					ElseIf CTSWasDroped Then
+						RTSWasDropped = True
+					ElseIf RTSWasDropped Then
 						If m_RTSEnable = True Then
 							If lenNew < (0.5 * m_RXBufferSize) Then
 								EscapeCommFunction(m_Handle, ControlLines.SetRTS)
-								CTSWasDroped = False
+								RTSWasDropped = False
 							End If
 						End If
 					End If
@@ -638,14 +638,14 @@ Public Class SerialPort
 					' XOFF is sent once on crossing 75 percent and XON once on falling below
 					' 50 percent, so the peer never gets repeated XOFFs while the buffer stays
 					' full.
-					If lenNew > 0.75 * m_RXBufferSize And XonWasSent = False Then
-						XonWasSent = True
+					If lenNew > 0.75 * m_RXBufferSize And XoffWasSent = False Then
+						XoffWasSent = True
 						' Passed the high water mark - tell host to stop sending data
 						Output(XOFF)
-					ElseIf XonWasSent Then
+					ElseIf XoffWasSent Then
 						If lenNew < 0.5 * m_RXBufferSize Then
 							' Dropped below the low water mark - tell host to start sending data again
-							XonWasSent = False
+							XoffWasSent = False
 							Output(XON)
 						End If
 					End If
@@ -685,13 +685,13 @@ Public Class SerialPort
 				' A read that returns no data lets the sender resume, so a peer stopped by
 				' flow control is never left waiting once reads go quiet.
 				If m_EnableHardwareFlowcontrol AndAlso m_RTSEnable Then
-					If CTSWasDroped Then EscapeCommFunction(m_Handle, ControlLines.SetRTS)
+					If RTSWasDropped Then EscapeCommFunction(m_Handle, ControlLines.SetRTS)
 				End If
 
 				If m_EnableSoftwareFlowcontrol Then
-					If XonWasSent Then
+					If XoffWasSent Then
 						' Dropped below the low water mark - tell host to start sending data again
-						XonWasSent = False
+						XoffWasSent = False
 						Output(XON)
 					End If
 				End If
