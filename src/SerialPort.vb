@@ -8,11 +8,11 @@ Public Class SerialPort
 	Implements IDisposable
 
 #Region "Private Variables"
-	Private m_Handle As Integer = -1
+	Private m_Handle As Integer = INVALID_HANDLE_VALUE
 	Private m_Port As Integer = 1
 	Private m_Parity As Byte = NONE
 	Private m_DataBits As Byte = 8
-	Private m_StopBits As Byte = 0
+	Private m_StopBits As Byte = StopbitValue.STOPBITS_1
 	Private m_BaudRate As Integer = RATE_9600
 	Private m_TXBufferSize As Integer = 512
 	Private m_RXBufferSize As Integer = 512
@@ -130,7 +130,7 @@ Public Class SerialPort
 		Public wReserved1 As Short
 	End Structure
 
-	Private Enum StopbitValue
+	Private Enum StopbitValue As Byte
 		STOPBITS_1 = 0
 		STOPBITS_15 = 1
 		STOPBITS_20 = 2
@@ -321,15 +321,15 @@ Public Class SerialPort
 	Public Property Parity() As String
 		Get
 			Select Case m_Parity
-				Case 2
+				Case EVEN
 					Return "E"
-				Case 3
+				Case MARK
 					Return "M"
-				Case 0
+				Case NONE
 					Return "N"
-				Case 1
+				Case ODD
 					Return "O"
-				Case 4
+				Case SPACE
 					Return "S"
 			End Select
 		End Get
@@ -382,11 +382,11 @@ Public Class SerialPort
 	Public Property StopBits() As Single
 		Get
 			Select Case m_StopBits
-				Case 0
+				Case StopbitValue.STOPBITS_1
 					Return 1
-				Case 1
+				Case StopbitValue.STOPBITS_15
 					Return 1.5F
-				Case 2
+				Case StopbitValue.STOPBITS_20
 					Return 2
 			End Select
 		End Get
@@ -394,11 +394,11 @@ Public Class SerialPort
 			' Values map to the DCB encoding: 1 is 0, 1.5 is 1, and 2 is 2.
 			Select Case Value
 				Case 1
-					m_StopBits = 0
+					m_StopBits = StopbitValue.STOPBITS_1
 				Case 1.5F
-					m_StopBits = 1
+					m_StopBits = StopbitValue.STOPBITS_15
 				Case 2
-					m_StopBits = 2
+					m_StopBits = StopbitValue.STOPBITS_20
 				Case Else
 					Throw New Exception("Invalid number of stop bits.")
 			End Select
@@ -500,11 +500,11 @@ Public Class SerialPort
 
 		Select Case stopbits
 			Case 1.5F
-				m_StopBits = 1
+				m_StopBits = StopbitValue.STOPBITS_15
 			Case 2
-				m_StopBits = 2
+				m_StopBits = StopbitValue.STOPBITS_20
 			Case Else
-				m_StopBits = 0
+				m_StopBits = StopbitValue.STOPBITS_1
 		End Select
 	End Sub
 
@@ -702,22 +702,22 @@ Public Class SerialPort
 			' Each bit matches a CommErrorFlags value, so one pass can raise several CommError
 			' events, in the order checked here.
 			If dwErrors > 0 Then
-				If (dwErrors And &H10) = &H10 Then
+				If (dwErrors And CommErrorFlags.BREAK) = CommErrorFlags.BREAK Then
 					RaiseEvent CommError(CommErrorFlags.BREAK)
 				End If
-				If (dwErrors And &H8) = &H8 Then
+				If (dwErrors And CommErrorFlags.FRAMING) = CommErrorFlags.FRAMING Then
 					RaiseEvent CommError(CommErrorFlags.FRAMING)
 				End If
-				If (dwErrors And &H2) = &H2 Then
+				If (dwErrors And CommErrorFlags.OVERRUN) = CommErrorFlags.OVERRUN Then
 					RaiseEvent CommError(CommErrorFlags.OVERRUN)
 				End If
-				If (dwErrors And &H1) = &H1 Then
+				If (dwErrors And CommErrorFlags.RXOVER) = CommErrorFlags.RXOVER Then
 					RaiseEvent CommError(CommErrorFlags.RXOVER)
 				End If
-				If (dwErrors And &H4) = &H4 Then
+				If (dwErrors And CommErrorFlags.RXPARITY) = CommErrorFlags.RXPARITY Then
 					RaiseEvent CommError(CommErrorFlags.RXPARITY)
 				End If
-				If (dwErrors And &H100) = &H100 Then
+				If (dwErrors And CommErrorFlags.TXFULL) = CommErrorFlags.TXFULL Then
 					RaiseEvent CommError(CommErrorFlags.TXFULL)
 				End If
 			End If
