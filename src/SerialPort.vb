@@ -441,7 +441,6 @@ Public Class SerialPort
 	Public Function InputString() As String
 		Dim ascii As New System.Text.ASCIIEncoding
 		Dim bytes() As Byte
-		Dim str As String
 
 		If (m_RxBuffer IsNot Nothing) AndAlso (m_RxBuffer.Length > 0) Then
 
@@ -455,9 +454,7 @@ Public Class SerialPort
 
 			' ASCII decoding turns bytes above 127 into question marks. Use InputArray for
 			' binary data.
-			str = ascii.GetString(bytes, 0, bytes.Length)
-
-			Return str
+			Return ascii.GetString(bytes, 0, bytes.Length)
 		End If
 	End Function
 
@@ -513,26 +510,20 @@ Public Class SerialPort
 
 		' Output is silently dropped while the port is closed.
 		If m_Handle = INVALID_HANDLE_VALUE Then Exit Sub
-		Dim WriteBuffer(Value.Length - 1) As Byte
-		WriteBuffer = ascii.GetBytes(Value)
-		Output(WriteBuffer)
+		Output(ascii.GetBytes(Value))
 	End Sub
 
 
 	Public Sub Output(ByVal Value() As Byte)
-		Dim retval As Integer
 		Dim cBytes As Integer
-		Dim ovrStruc As OVERLAPPED
 
 		cBytes = 0
 
 		If m_Handle = INVALID_HANDLE_VALUE Then Exit Sub
 
-		ovrStruc = Nothing
-
 		' Synchronous write with no OVERLAPPED. It blocks until done or the write timeout
 		' expires.
-		retval = WriteFile(m_Handle, Value, Value.Length, cBytes, ovrStruc)
+		WriteFile(m_Handle, Value, Value.Length, cBytes, Nothing)
 	End Sub
 
 	Public ReadOnly Property InBufferCount() As Integer
@@ -588,7 +579,6 @@ Public Class SerialPort
 		Dim Buffer() As Byte
 		Dim dwRead As Integer
 		Dim RTSWasDropped As Boolean
-		Dim result As Integer = -1
 		dwRead = 0
 		ReDim Buffer(m_RXBufferSize - 1)
 		Dim XoffWasSent As Boolean
@@ -604,7 +594,7 @@ Public Class SerialPort
 
 			' The read timeout set in UpdateCommState makes this return after about m_Timeout
 			' ms even with no data, so the loop can see a closed handle and exit.
-			result = ReadFile(m_Handle, Buffer, m_RXBufferSize, dwRead, Nothing)
+			ReadFile(m_Handle, Buffer, m_RXBufferSize, dwRead, Nothing)
 
 			If (dwRead > 0) Then
 				Dim lenNow As Integer
@@ -728,7 +718,6 @@ Public Class SerialPort
 
 	Private Sub UpdateCommState()
 		Dim dcbState As DCB
-		Dim res As Integer
 		Dim timeouts As COMMTIMEOUTS
 		Dim dwFlags As Integer = PURGE_TXCLEAR Or PURGE_RXCLEAR
 
@@ -736,7 +725,7 @@ Public Class SerialPort
 		' driver, both unread input and unsent output.
 		Call PurgeComm(m_Handle, dwFlags)
 
-		res = GetCommState(m_Handle, dcbState)
+		GetCommState(m_Handle, dcbState)
 		SetBits(dcbState)
 		dcbState.StopBits = m_StopBits
 
@@ -755,10 +744,10 @@ Public Class SerialPort
 		End If
 
 		'configure the DCB structure
-		res = SetCommState(m_Handle, dcbState)
+		SetCommState(m_Handle, dcbState)
 
 		'setup the comm IO buffers
-		res = SetupComm(m_Handle, m_RXBufferSize, m_TXBufferSize)
+		SetupComm(m_Handle, m_RXBufferSize, m_TXBufferSize)
 
 		'set the port time outs
 		timeouts.ReadIntervalTimeout = 0
@@ -770,7 +759,7 @@ Public Class SerialPort
 		timeouts.WriteTotalTimeoutMultiplier = 10
 		timeouts.WriteTotalTimeoutConstant = 100
 
-		res = SetCommTimeouts(m_Handle, timeouts)
+		SetCommTimeouts(m_Handle, timeouts)
 	End Sub
 #End Region
 
